@@ -170,7 +170,8 @@ Public Class Form1
                     End If
                 Catch ex As Exception
                     Log("KillAllClaudeProcesses: Kill ошибка: " & ex.Message)
-                    allClosed = False
+                    ' Процесс, завершившийся сам между проверкой и Kill, закрыт — это не ошибка
+                    If Not p.HasExited Then allClosed = False
                 End Try
             Next
         Next
