@@ -218,13 +218,13 @@ Public Class JobTests
         Process.Start(ClaudeStub)
         WaitFor(AddressOf ClaudeRunning, "Claude")
         File.WriteAllText(AddressFile, "198.51.100.9")
-        Raise("Timer1_Tick")
+        Tick()
         WaitBalloon("Claude закрыт! Неправильный IP или страна.")
         WaitFor(Function() Not ClaudeRunning(), "Claude closed")
         WaitFor(Function() TrayText() = "ClaudeGuard | 198.51.100.9 (US)", "tray text")
 
         File.WriteAllText(AddressFile, "203.0.113.7")
-        Raise("Timer1_Tick")
+        Tick()
         Assert.Equal("ClaudeGuard", Answer("MessageBoxForm", DialogResult.Yes))
         WaitFor(AddressOf ClaudeRunning, "Claude again")
     End Sub
@@ -235,14 +235,14 @@ Public Class JobTests
         Process.Start(ClaudeStub)
         WaitFor(AddressOf ClaudeRunning, "Claude")
         File.WriteAllText(AddressFile, "198.51.100.9")
-        Raise("Timer1_Tick")
+        Tick()
         Assert.Equal("ClaudeGuard — Внимание", Answer("MessageBoxForm", DialogResult.Cancel))
-        Raise("Timer1_Tick")
+        Tick()
         Answer("MessageBoxForm", DialogResult.No)
         Answer("SettingsForm", DialogResult.Cancel)
         Assert.True(ClaudeRunning())
 
-        Raise("Timer1_Tick")
+        Tick()
         Answer("MessageBoxForm", DialogResult.Yes)
         WaitFor(Function() Not ClaudeRunning(), "Claude closed")
     End Sub

@@ -75,6 +75,12 @@ Friend Module Stage
         Form.BeginInvoke(New Action(Sub() CallPrivate(Form, handler, Form, EventArgs.Empty)))
     End Sub
 
+    ' A timer tick, once the previous check (and any dialog it showed) is over.
+    Friend Sub Tick()
+        WaitFor(Function() Not CBool(Member(Form, "isChecking")), "the previous check")
+        Raise("Timer1_Tick")
+    End Sub
+
     ' Clicks a control, or a tray menu item after opening the menu (its Opening event sets which items show), as the user does.
     Friend Sub Click(item As String)
         Form.BeginInvoke(New Action(Sub()
