@@ -458,6 +458,7 @@ Public Class Form1
                             Settings = f.CurrentSettings
                             Settings.Save()
                             ShowTrayNotification("Настройки сохранены")
+                            Timer1.Interval = Settings.CheckInterval * 1000
                         End If
                     End Using
                 End If
@@ -550,6 +551,7 @@ Public Class Form1
                         Settings = f.CurrentSettings
                         Settings.FirstRun = False
                         Settings.Save()
+                        Timer1.Interval = Settings.CheckInterval * 1000
                         Log("Настройки сохранены, повторная попытка запуска")
                         Await LaunchClaudeWithCheck()
                     Else
@@ -591,6 +593,7 @@ Public Class Form1
                         Settings = f.CurrentSettings
                         Settings.Save()
                         ShowTrayNotification("Настройки сохранены. Попробуйте запустить Claude вручную.")
+                        Timer1.Interval = Settings.CheckInterval * 1000
                     End If
                 End Using
             Else

@@ -230,7 +230,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Guard_ShowWarning_CancelLeavesClaude_NoOpensSettings_YesClosesIt()
+    Public Sub Guard_ShowWarning_CancelLeavesClaude_NoOpensSettingsThatApplyTheInterval_YesClosesIt()
         Prepare(Sub(s) s.ActionOnViolation = ActionEnum.ShowWarning)
         Process.Start(ClaudeStub)
         WaitFor(AddressOf ClaudeRunning, "Claude")
@@ -239,7 +239,10 @@ Public Class JobTests
         Assert.Equal("ClaudeGuard — Внимание", Answer("MessageBoxForm", DialogResult.Cancel))
         Tick()
         Answer("MessageBoxForm", DialogResult.No)
-        Answer("SettingsForm", DialogResult.Cancel)
+        Dim settingsDialog = Dialog("SettingsForm")
+        Ui(Sub() Member(settingsDialog, "NumCheckInterval").Value = 7200)
+        Answer(settingsDialog, DialogResult.OK)
+        WaitFor(Function() Ui(Function() CInt(Member(Form, "Timer1").Interval)) = 7200 * 1000, "the new interval")
         Assert.True(ClaudeRunning())
 
         Tick()
