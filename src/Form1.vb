@@ -504,27 +504,27 @@ Public Class Form1
         End If
 
         ' Проверяем IP / Страну
-        Dim restricted As Boolean = True
+        Dim allowed As Boolean = True
         If info IsNot Nothing Then
             If Settings.CheckMode = CheckModeEnum.ByCountry Then
-                restricted = (info.Country = Settings.AllowedCountry)
-                Log("LaunchClaudeWithCheck: сравнение страны: получено=""" & info.Country & """ ожидалось=""" & Settings.AllowedCountry & """ совпадает=" & restricted.ToString())
+                allowed = (info.Country = Settings.AllowedCountry)
+                Log("LaunchClaudeWithCheck: сравнение страны: получено=""" & info.Country & """ ожидалось=""" & Settings.AllowedCountry & """ совпадает=" & allowed.ToString())
             ElseIf Settings.CheckMode = CheckModeEnum.ByIP Then
-                restricted = (String.IsNullOrWhiteSpace(Settings.AllowedIP) OrElse info.Ip = Settings.AllowedIP)
-                Log("LaunchClaudeWithCheck: сравнение IP: получено=""" & info.Ip & """ ожидалось=""" & Settings.AllowedIP & """ совпадает=" & restricted.ToString())
+                allowed = (String.IsNullOrWhiteSpace(Settings.AllowedIP) OrElse info.Ip = Settings.AllowedIP)
+                Log("LaunchClaudeWithCheck: сравнение IP: получено=""" & info.Ip & """ ожидалось=""" & Settings.AllowedIP & """ совпадает=" & allowed.ToString())
             End If
 
-            If Not restricted Then
+            If Not allowed Then
                 Log("LaunchClaudeWithCheck: не совпадает, ждём 3 сек и повторяем...")
                 Await Task.Delay(3000)
                 info = Await GetPublicIPInfo()
                 If info IsNot Nothing Then
                     If Settings.CheckMode = CheckModeEnum.ByCountry Then
-                        restricted = (info.Country = Settings.AllowedCountry)
-                        Log("LaunchClaudeWithCheck: повтор — страна: получено=""" & info.Country & """ ожидалось=""" & Settings.AllowedCountry & """ совпадает=" & restricted.ToString())
+                        allowed = (info.Country = Settings.AllowedCountry)
+                        Log("LaunchClaudeWithCheck: повтор — страна: получено=""" & info.Country & """ ожидалось=""" & Settings.AllowedCountry & """ совпадает=" & allowed.ToString())
                     ElseIf Settings.CheckMode = CheckModeEnum.ByIP Then
-                        restricted = (String.IsNullOrWhiteSpace(Settings.AllowedIP) OrElse info.Ip = Settings.AllowedIP)
-                        Log("LaunchClaudeWithCheck: повтор — IP: получено=""" & info.Ip & """ ожидалось=""" & Settings.AllowedIP & """ совпадает=" & restricted.ToString())
+                        allowed = (String.IsNullOrWhiteSpace(Settings.AllowedIP) OrElse info.Ip = Settings.AllowedIP)
+                        Log("LaunchClaudeWithCheck: повтор — IP: получено=""" & info.Ip & """ ожидалось=""" & Settings.AllowedIP & """ совпадает=" & allowed.ToString())
                     End If
                 End If
             End If
@@ -532,7 +532,7 @@ Public Class Form1
             Log("LaunchClaudeWithCheck: IP не получен, разрешаем запуск")
         End If
 
-        If Not restricted Then
+        If Not allowed Then
             Log("LaunchClaudeWithCheck: доступ запрещён, Claude не запущен")
             Dim reason As String
             If Settings.CheckMode = CheckModeEnum.ByCountry Then
