@@ -7,7 +7,7 @@ Public Class ExitLast
     Implements ITestCaseOrderer
 
     Public Function OrderTestCases(Of TTestCase As ITestCase)(testCases As IEnumerable(Of TTestCase)) As IEnumerable(Of TTestCase) Implements ITestCaseOrderer.OrderTestCases
-        Return testCases.OrderBy(Function(t) t.TestMethod.Method.Name.StartsWith("Job09"))
+        Return testCases.OrderBy(Function(t) t.TestMethod.Method.Name.StartsWith("Exit_"))
     End Function
 End Class
 
@@ -15,7 +15,7 @@ End Class
 Public Class JobTests
 
     <Fact>
-    Public Sub Job01_FirstCopyOwnsTheMutexAndRunsInTheTray_ShiftOrCtrlOpensSettings()
+    Public Sub FirstCopyOwnsTheMutexAndRunsInTheTray_ShiftOrCtrlOpensSettings()
         Prepare()
         Dim createdNew As Boolean
         Using New Mutex(False, "ClaudeGuard-{a1b2c3d4-e5f6-7890-abcd-ef1234567890}", createdNew)
@@ -31,7 +31,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job02_SecondCopyAsksTheRunningOneToLaunchClaude()
+    Public Sub SecondCopyAsksTheRunningOneToLaunchClaude()
         Prepare()
         Dim second As New Thread(Sub() GetType(Form1).Assembly.EntryPoint.Invoke(Nothing, Nothing))
         second.Start()
@@ -41,7 +41,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job03_StartUpFindsClaudeSavesItStartsTheTimerAndLaunches()
+    Public Sub StartUpFindsClaudeSavesItStartsTheTimerAndLaunches()
         Prepare()
         File.Delete(SettingsFile)
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Root, "stubs"))
@@ -68,7 +68,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job04_LaunchMenuStartsClaudeWhenTheCountryIsAllowed()
+    Public Sub LaunchMenuStartsClaudeWhenTheCountryIsAllowed()
         Prepare()
         Click("MenuLaunchClaude")
         WaitBalloon("Claude запущен.")
@@ -118,7 +118,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job05_CloseMenuEndsEveryClaude()
+    Public Sub CloseMenuEndsEveryClaude()
         Prepare()
         Process.Start(ClaudeStub)
         Process.Start(ClaudeStub)
@@ -129,7 +129,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job06_CurrentIpMenuShowsIpAndCountry()
+    Public Sub CurrentIpMenuShowsIpAndCountry()
         Prepare()
         Click("MenuCurrentIP")
         WaitBalloon("IP: 203.0.113.7 | Страна: NL")
@@ -146,7 +146,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job07_SettingsDialogOkSavesAppliesTheIntervalAndLaunches_CancelChangesNothing()
+    Public Sub SettingsDialogOkSavesAppliesTheIntervalAndLaunches_CancelChangesNothing()
         Prepare()
         Click("MenuSettings")
         Dim settingsDialog = Dialog("SettingsForm")
@@ -174,7 +174,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job08_ShowLogOpensTheLogInNotepad_WithNoLogItSaysSo()
+    Public Sub ShowLogOpensTheLogInNotepad_WithNoLogItSaysSo()
         Prepare()
         Ui(Sub() CallPrivate(Form, "Log", "для блокнота"))
         Dim notepad = Path.Combine(Work, "notepad.exe")
@@ -198,7 +198,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job09_Exit_CancelStays_YesClosesClaudeAndExits()
+    Public Sub Exit_CancelStays_YesClosesClaudeAndExits()
         Prepare()
         Process.Start(ClaudeStub)
         WaitFor(AddressOf ClaudeRunning, "Claude")
@@ -213,7 +213,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_GuardClosesClaudeOnAWrongCountryAndOffersItBackWhenAllowedAgain()
+    Public Sub GuardClosesClaudeOnAWrongCountryAndOffersItBackWhenAllowedAgain()
         Prepare()
         Process.Start(ClaudeStub)
         WaitFor(AddressOf ClaudeRunning, "Claude")
@@ -251,7 +251,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_GetIpButtonShowsIpAndCountry()
+    Public Sub GetIpButtonShowsIpAndCountry()
         Prepare()
         Click("BtnGetIp")
         WaitFor(Function() Ui(Function() CStr(Member(Form, "LblStatus").Text)) = "Успешно", "status label")
@@ -260,7 +260,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job12_TrayMenuShowsLaunchOrCloseAndTheLogItemOnlyWithLogging()
+    Public Sub TrayMenuShowsLaunchOrCloseAndTheLogItemOnlyWithLogging()
         For Each logOn In {False, True}
             Prepare(Sub(s) s.LoggingEnabled = logOn)
             If Not logOn Then Process.Start(ClaudeStub)
@@ -276,7 +276,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job13_LogWritesOnlyWhileLoggingIsOn_AndDropsTheFilePastOneMegabyte()
+    Public Sub LogWritesOnlyWhileLoggingIsOn_AndDropsTheFilePastOneMegabyte()
         Prepare()
         File.WriteAllText(LogFile, New String("x"c, 1048577))
         Ui(Sub() CallPrivate(Form, "Log", "строка"))
@@ -289,7 +289,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job14_SavedSettingsAreLoadedOnTheNextStart_NoOrBadFileGivesFirstRunDefaults()
+    Public Sub SavedSettingsAreLoadedOnTheNextStart_NoOrBadFileGivesFirstRunDefaults()
         Dim saved = Prepare(Sub(s)
                                 s.CheckMode = CheckModeEnum.ByIP
                                 s.AllowedIP = "203.0.113.7"
@@ -316,7 +316,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job15_ClosingTheWindowHidesItAndTheProgramStaysInTheTray()
+    Public Sub ClosingTheWindowHidesItAndTheProgramStaysInTheTray()
         Prepare()
         Ui(Sub()
                Form.Show()
