@@ -22,8 +22,7 @@ Friend Module Stage
 
     Private Sub StartProgram()
         File.WriteAllText(AddressFile, "203.0.113.7")
-        Dim table = Path.Combine(Work, "countries.txt")
-        File.WriteAllText(table, "198.51.100.0/24 US" & vbLf & "203.0.113.0/24 NL" & vbLf)
+        Dim table = Path.Combine(Root, "stubs", "IpApiStub", "countries.txt")
         Dim free As New TcpListener(IPAddress.Loopback, 0)
         free.Start()
         Dim port = CType(free.LocalEndpoint, IPEndPoint).Port
